@@ -9,7 +9,9 @@ Imports System.IO
 Imports System.Text
 Module Module1
 
-    Declare Function GetTickCount Lib "kernel32" () As Integer 'tick取得
+    Function GetTickCount() As Integer 'tick取得
+        Return Environment.TickCount
+    End Function
 
     Public Sub Main()
 
