@@ -308,6 +308,7 @@ err:
         Dim objWriteStream As System.IO.StreamWriter = Nothing
 
         ret = 0
+        System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
         Try
 
             ' An unknown encoding name throws here, even before the UTF-8 or UNICODE cases below,
