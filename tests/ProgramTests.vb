@@ -14,6 +14,7 @@ Public Class ProgramTests
         "device USB Serial Device (COM5)|USB\VID_1234&PID_5678\LG-LGT123A" & vbLf &
         "device USB Serial Device (COM10)|USB\VID_1234&PID_5678\LG-LGT456B" & vbLf &
         "device Communications Port (COM1)|ACPI\PNP0501\1"
+    Private Const TwoLines As String = "LGT-123,5" & vbCrLf & "LGT-456,10" & vbCrLf
 
     ''' <summary>
     ''' Writes the device file and the marker, then starts the program; returns the user's folder.
@@ -50,13 +51,13 @@ Public Class ProgramTests
 
     <Fact>
     Public Sub TwoDevicesGiveTheirTwoLines()
-        AssertResult(Start(TwoDevices, "USER1", "/USER1"), "LGT-123,5" & vbCrLf & "LGT-456,10" & vbCrLf)
+        AssertResult(Start(TwoDevices, "USER1", "/USER1"), TwoLines)
     End Sub
 
     <Fact>
     Public Sub AnEditOfTheDeviceFileIsWrittenAtTheNextCheck()
         Dim folder = Start(TwoDevices, "USER1", "/USER1")
-        AssertResult(folder, "LGT-123,5" & vbCrLf & "LGT-456,10" & vbCrLf)
+        AssertResult(folder, TwoLines)
         File.WriteAllText(devices, TwoDevices.Replace("LG-LGT456B", "LG-LGT789C"))
         AssertResult(folder, "LGT-123,5" & vbCrLf & "LGT-789,10" & vbCrLf)
     End Sub
@@ -68,13 +69,13 @@ Public Class ProgramTests
 
     <Fact>
     Public Sub NoArgumentUsesLOGICPACKTEMP()
-        AssertResult(Start(TwoDevices, "LOGICPACKTEMP"), "LGT-123,5" & vbCrLf & "LGT-456,10" & vbCrLf)
+        AssertResult(Start(TwoDevices, "LOGICPACKTEMP"), TwoLines)
     End Sub
 
     <Fact>
     Public Sub DeletingTheMarkerEndsTheProgram()
         Dim folder = Start(TwoDevices, "USER1", "/USER1")
-        AssertResult(folder, "LGT-123,5" & vbCrLf & "LGT-456,10" & vbCrLf)
+        AssertResult(folder, TwoLines)
         File.Delete(folder & "\IKITEMASU.dat")
         Assert.True(program.WaitForExit(8000))
     End Sub
