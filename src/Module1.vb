@@ -97,7 +97,8 @@ Module Module1
 
             '【プログラム終了】フォルダがなくなったら、タスクキル処理を行う
             '正常にコマンドが呼び出されない場合、タスクキル処理が行われず、無限ループに陥るため
-            temp2 = GetTickCount() - tick1
+            ' The mask keeps the elapsed time right when the tick counter wraps past Int32.MaxValue.
+            temp2 = CInt((CLng(GetTickCount()) - tick1) And Integer.MaxValue)
             If temp2 > WaitTime Then
                 tick1 = GetTickCount()
                 WaitTime = Variation2
@@ -146,7 +147,8 @@ Module Module1
                 '前回と値が異なっていればディスクに出力する
                 LastCOMStr = COMStr2
                 If ckData <> 0 Then
-                    cmf_ファイルへデータの保存(FileOut, COMStr2, 0)
+                    ' A failed write clears the last list, so the next check writes again.
+                    If cmf_ファイルへデータの保存(FileOut, COMStr2, 0) <> 0 Then LastCOMStr = ""
                 End If
 
             End If
@@ -193,7 +195,8 @@ Module Module1
 
         On Error GoTo err
 
-        For Each managementObject1 In searcher1.GetInstances()
+        Dim instances1 As ManagementObjectCollection = searcher1.GetInstances()
+        For Each managementObject1 In instances1
             data1 = managementObject1.GetPropertyValue("Name")
             If data1 IsNot Nothing Then
                 DeviceText = data1.ToString
@@ -219,6 +222,8 @@ Module Module1
             End If
 
         Next
+        instances1.Dispose()
+        searcher1.Dispose()
 
         COMs = System.IO.Ports.SerialPort.GetPortNames()
         strNum = COMs.Length

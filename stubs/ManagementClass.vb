@@ -3,19 +3,32 @@
 Namespace System.Management
 
     Public Class ManagementClass
+        Implements IDisposable
 
         Public Sub New(path As String)
             If path <> "Win32_PnPEntity" Then Throw New ArgumentException("Only Win32_PnPEntity is served: " & path)
         End Sub
 
-        Public Function GetInstances() As List(Of ManagementObject)
-            Dim devices As New List(Of ManagementObject)
+        Public Function GetInstances() As ManagementObjectCollection
+            Dim devices As New ManagementObjectCollection
             For Each line In DeviceFile.ReadLines("device ")
                 Dim parts = line.Split("|"c)
                 devices.Add(New ManagementObject(parts(0), If(parts.Length > 1, parts(1), "")))
             Next
             Return devices
         End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+
+    End Class
+
+    Public Class ManagementObjectCollection
+        Inherits List(Of ManagementObject)
+        Implements IDisposable
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
 
     End Class
 

@@ -9,6 +9,7 @@ Public Class ProgramTests
     Private ReadOnly config As String = Directory.CreateDirectory(Path.Combine(root, "config")).FullName
     Private ReadOnly devices As String = Path.Combine(root, "devices.txt")
     Private program As Process
+    Private launcher As String() = {"dotnet"}
 
     Private Const TwoDevices As String = "port COM1" & vbLf & "port COM5" & vbLf & "port COM10" & vbLf &
         "device USB Serial Device (COM5)|USB\VID_1234&PID_5678\LG-LGT123A" & vbLf &
@@ -24,9 +25,8 @@ Public Class ProgramTests
         File.WriteAllText(devices, deviceLines)
         Directory.CreateDirectory(folder)
         File.WriteAllText(folder & "\IKITEMASU.dat", "")
-        Dim info As New ProcessStartInfo("dotnet")
-        info.ArgumentList.Add(Path.Combine(AppContext.BaseDirectory, "COMSelectLogi.dll"))
-        For Each arg In args
+        Dim info As New ProcessStartInfo(launcher(0))
+        For Each arg In launcher.Skip(1).Append(Path.Combine(AppContext.BaseDirectory, "COMSelectLogi.dll")).Concat(args)
             info.ArgumentList.Add(arg)
         Next
         info.Environment("XDG_CONFIG_HOME") = config
@@ -60,6 +60,18 @@ Public Class ProgramTests
         AssertResult(folder, TwoLines)
         File.WriteAllText(devices, TwoDevices.Replace("LG-LGT456B", "LG-LGT789C"))
         AssertResult(folder, "LGT-123,5" & vbCrLf & "LGT-789,10" & vbCrLf)
+    End Sub
+
+    <Fact>
+    Public Sub TheChecksGoOnWhenTheTickCounterWraps()
+        ' A time namespace sets the monotonic clock 3 to 4 seconds before Environment.TickCount
+        ' passes Int32.MaxValue, as after 24.8 days of uptime.
+        Dim offset = ((2147483648L - 3000 - Environment.TickCount64) Mod 4294967296L + 4294967296L) Mod 4294967296L
+        launcher = {"unshare", "--user", "--map-root-user", "--time", "--fork", "--kill-child", "--monotonic", CStr(offset \ 1000), "dotnet"}
+        Dim folder = Start(TwoDevices, "USER1", "/USER1")
+        AssertResult(folder, TwoLines)
+        File.WriteAllText(devices, "port COM1")
+        AssertResult(folder, "PortNon")
     End Sub
 
     <Fact>
