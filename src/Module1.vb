@@ -21,8 +21,6 @@ Module Module1
         Dim UserID As String
         Dim ErrorMode As Integer
         Dim ErrorMsg As String
-        Dim strData2 As String
-        Dim RetData As Integer
         Dim filefolder As String
         Dim ExeFolder As String
         Dim FileIn As String
@@ -31,7 +29,6 @@ Module Module1
         Dim End_flg As Integer
 
         Dim tick1 As Integer
-        Dim counter2 As Integer
         Dim Variation2 As Integer
         Dim temp2 As Integer
         Dim WaitTime As Integer
@@ -83,14 +80,11 @@ Module Module1
         COMStr2 = ""
 
         tick1 = GetTickCount()
-        counter2 = 0
         Variation2 = 5000
         ' Zero makes the first check run almost at once; every later check waits the 5000 ms set
         ' below.
-        WaitTime = counter2
+        WaitTime = 0
         LastCOMStr = ""
-
-        Dim data2 As String
 
         Do
 
@@ -168,7 +162,6 @@ Module Module1
     Public Function cmf_COMリスト生成(ByRef PortsTable As Dictionary(Of String, Integer)) As Integer
 
         Dim retData1 As Integer
-        Dim logiName As String
         Dim PortsNumStr As String
         Dim searcher1 As New ManagementClass("Win32_PnPEntity")
 
@@ -271,11 +264,8 @@ err:
     Public Function cmf_CInt(strData As String) As Integer
 
         On Error GoTo err
-        Dim Ary_UCS As Integer
 
-        Ary_UCS = CInt(strData)
-
-        Return Ary_UCS
+        Return CInt(strData)
 
 err:
 
@@ -290,11 +280,7 @@ err:
 
         On Error GoTo err
 
-        Dim Ary_UCS As Long
-
-        Ary_UCS = CLng(strData)
-
-        Return Ary_UCS
+        Return CLng(strData)
 
 err:
 
@@ -370,8 +356,7 @@ err:
     ''' </summary>
     Public Function cmf_ディレクトリの作成(strPath As String) As Integer
         Try
-            Dim di As System.IO.DirectoryInfo = _
-                System.IO.Directory.CreateDirectory(strPath)
+            System.IO.Directory.CreateDirectory(strPath)
 
         Catch ex As Exception
             Return -1
