@@ -28,9 +28,9 @@ Module Module1
         Dim LogPath As String
         Dim End_flg As Integer
 
-        Dim tick1 As Integer
-        Dim Variation2 As Integer
-        Dim temp2 As Integer
+        Dim LastCheckTick As Integer
+        Dim CheckInterval As Integer
+        Dim Elapsed As Integer
         Dim WaitTime As Integer
 
         Dim COMStr2 As String
@@ -79,8 +79,8 @@ Module Module1
         COMList = New Dictionary(Of String, Integer)
         COMStr2 = ""
 
-        tick1 = GetTickCount()
-        Variation2 = 5000
+        LastCheckTick = GetTickCount()
+        CheckInterval = 5000
         ' Zero makes the first check run almost at once; every later check waits the 5000 ms set
         ' below.
         WaitTime = 0
@@ -92,10 +92,10 @@ Module Module1
             '【プログラム終了】フォルダがなくなったら、タスクキル処理を行う
             '正常にコマンドが呼び出されない場合、タスクキル処理が行われず、無限ループに陥るため
             ' The mask keeps the elapsed time right when the tick counter wraps past Int32.MaxValue.
-            temp2 = CInt((CLng(GetTickCount()) - tick1) And Integer.MaxValue)
-            If temp2 > WaitTime Then
-                tick1 = GetTickCount()
-                WaitTime = Variation2
+            Elapsed = CInt((CLng(GetTickCount()) - LastCheckTick) And Integer.MaxValue)
+            If Elapsed > WaitTime Then
+                LastCheckTick = GetTickCount()
+                WaitTime = CheckInterval
 
                 ' Removing the marker file is the only way the loop ends.
                 If cmf_ファイルの存在確認(FileIn) = True Then
