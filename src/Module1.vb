@@ -161,50 +161,50 @@ Module Module1
     ''' </summary>
     Public Function cmf_COMリスト生成(ByRef PortsTable As Dictionary(Of String, Integer)) As Integer
 
-        Dim retData1 As Integer
+        Dim PortNumber As Integer
         Dim PortsNumStr As String
-        Dim searcher1 As New ManagementClass("Win32_PnPEntity")
+        Dim PnPEntityClass As New ManagementClass("Win32_PnPEntity")
 
         Dim managementObject1 As ManagementObject
-        Dim data1 As Object
+        Dim NameValue As Object
         Dim DeviceText As String
-        Dim pData1 As String
-        Dim ldata1 As Object
-        Dim logiN1 As Integer
+        Dim DeviceIDText As String
+        Dim DeviceIDValue As Object
+        Dim LGTPos As Integer
 
-        Dim PortsList As System.Collections.ArrayList
+        Dim LGTList As System.Collections.ArrayList
         Dim NameList As System.Collections.ArrayList
         Dim COMs As String()
-        Dim strNum As Integer
-        Dim nameNum As Integer
-        Dim cCount1 As Integer
-        Dim cCount2 As Integer
-        Dim bData As String
+        Dim COMCount As Integer
+        Dim NameCount As Integer
+        Dim COMIndex As Integer
+        Dim NameIndex As Integer
+        Dim LGTNo As String
 
         PortsTable.Clear()
 
         NameList = New ArrayList()
-        PortsList = New ArrayList()
+        LGTList = New ArrayList()
 
         On Error GoTo err
 
-        Dim instances1 As ManagementObjectCollection = searcher1.GetInstances()
-        For Each managementObject1 In instances1
-            data1 = managementObject1.GetPropertyValue("Name")
-            If data1 IsNot Nothing Then
-                DeviceText = data1.ToString
+        Dim PnPEntities As ManagementObjectCollection = PnPEntityClass.GetInstances()
+        For Each managementObject1 In PnPEntities
+            NameValue = managementObject1.GetPropertyValue("Name")
+            If NameValue IsNot Nothing Then
+                DeviceText = NameValue.ToString
 
                 If InStr(DeviceText, "(COM") > 0 Then
 
-                    ldata1 = managementObject1.GetPropertyValue("DeviceID")
-                    If ldata1 IsNot Nothing Then
-                        pData1 = ldata1.ToString
+                    DeviceIDValue = managementObject1.GetPropertyValue("DeviceID")
+                    If DeviceIDValue IsNot Nothing Then
+                        DeviceIDText = DeviceIDValue.ToString
 
-                        logiN1 = InStr(pData1, "\LG-LGT")
-                        If logiN1 > 0 Then
+                        LGTPos = InStr(DeviceIDText, "\LG-LGT")
+                        If LGTPos > 0 Then
 
-                            bData = Mid(pData1, logiN1 + 7, 3)
-                            PortsList.Add("LGT-" & bData)
+                            LGTNo = Mid(DeviceIDText, LGTPos + 7, 3)
+                            LGTList.Add("LGT-" & LGTNo)
                             NameList.Add(DeviceText)
                         End If
 
@@ -215,29 +215,29 @@ Module Module1
             End If
 
         Next
-        instances1.Dispose()
-        searcher1.Dispose()
+        PnPEntities.Dispose()
+        PnPEntityClass.Dispose()
 
         COMs = System.IO.Ports.SerialPort.GetPortNames()
-        strNum = COMs.Length
-        nameNum = NameList.Count
+        COMCount = COMs.Length
+        NameCount = NameList.Count
 
-        retData1 = 1
+        PortNumber = 1
 
         If COMs.Length > 0 And NameList.Count > 0 Then
 
-            For cCount1 = 0 To strNum - 1
-                For cCount2 = 0 To nameNum - 1
+            For COMIndex = 0 To COMCount - 1
+                For NameIndex = 0 To NameCount - 1
                     ' The parentheses keep "COM1" from matching a name that contains "(COM10)".
-                    If InStr(CStr(NameList(cCount2)), "(" & COMs(cCount1) & ")") > 0 Then
-                        If InStr(COMs(cCount1), "COM") > 0 Then
+                    If InStr(CStr(NameList(NameIndex)), "(" & COMs(COMIndex) & ")") > 0 Then
+                        If InStr(COMs(COMIndex), "COM") > 0 Then
 
-                            PortsNumStr = Mid(COMs(cCount1), 4)
+                            PortsNumStr = Mid(COMs(COMIndex), 4)
                             If IsNumeric(PortsNumStr) Then
-                                retData1 = cmf_CInt(PortsNumStr)
+                                PortNumber = cmf_CInt(PortsNumStr)
                                 ' A second device with the same key makes Add throw, so the whole
                                 ' scan returns -1 with the table only partly filled.
-                                PortsTable.Add(CStr(PortsList(cCount2)), retData1)
+                                PortsTable.Add(CStr(LGTList(NameIndex)), PortNumber)
                             End If
 
                         End If
